@@ -150,7 +150,7 @@ Public Class json
                     varOffset += 1
                     Exit Do
                 End If
-                If InStr(",:{}[]" & vbCrLf, curr_char) > 0 Then Exit Do
+                If string_specal <> """" And InStr(",:{}[]" & vbCrLf, curr_char) > 0 Then Exit Do
 
                 res += curr_char
                 varOffset += 1
@@ -264,6 +264,7 @@ Public Class json
     ''' </summary>
     Private Function __parser_array() As json_value()
         Dim res() As json_value = Nothing
+        If varContent.GetChar(0) = "]" Then varContent.Offset += 1 : Return New json_value() {}
         Do While Not varContent.IsEnd()
             Dim value As json_value = __parser_value(True)
             Dim curr_char As String = varContent.GetChar(0)
@@ -297,11 +298,12 @@ Public Class json
     End Function
 
     ''' <summary>
-    ''' Same pattern as __parser_array, but members keep their keys as IDs. Returns Nothing when no
-    ''' member was read.
+    ''' Same pattern as __parser_array, but members keep their keys as IDs. An empty object gives
+    ''' no members; otherwise Nothing is returned when no member was read.
     ''' </summary>
     Private Function __parser_list() As json_value()
         Dim res() As json_value = Nothing
+        If varContent.GetChar(0) = "}" Then varContent.Offset += 1 : Return New json_value() {}
         Do While Not varContent.IsEnd()
             Dim value As json_value = __parser_value()
             Dim curr_char As String = varContent.GetChar(0)
@@ -341,6 +343,8 @@ Public Class json
                 Case "["
                     varContent.Offset += 1
                     varValue = __parser_array()
+                Case ""
+                    varValue = Nothing
                 Case Else
                     ' A top-level scalar is wrapped as a one-element result.
                     ReDim varValue(0)

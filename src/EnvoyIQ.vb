@@ -238,7 +238,7 @@ Public Class EnvoyIQ
                 varINVERTER.W_Now = CInt(IQ_JSON.Value({I.ToString, "lastReportWatts"}, False).VALUE)
                 varINVERTER.W_Max = CInt(IQ_JSON.Value({I.ToString, "maxReportWatts"}, False).VALUE)
 
-                BySerialNumber(0) = varINVERTER
+                BySerialNumber(varINVERTER.ID) = varINVERTER
             Next
 
             ' Set even when the array was empty, as long as the response passed the length check.

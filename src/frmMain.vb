@@ -157,6 +157,7 @@ Public Class frmMain
 
             BATTERY.PollingInterval = battery_polling
             BATTERY.PortName = battery_port
+            BATTERY.Baudrate = battery_baudrate
             BATTERY.Polling_Start()
         Else
             ' 

@@ -292,6 +292,10 @@ Public Class frmMain
         Dim ColTitle As String = ""
         Dim PK As Integer = 0
         For I As Integer = 0 To PANEL_GPN.Length - 1
+            PANEL_GTT(I) = 0
+            For J As Integer = 0 To PANEL_GPN(I) - 1
+                PANEL_GTT(I) += ENVOY.BySerialNumber(PANEL_SN(PK + J)).W_Now
+            Next
             For J As Integer = 0 To PANEL_GPN(I) - 1
                 '
                 Dim K As Int64 = PANEL_SN(PK)
@@ -307,8 +311,8 @@ Public Class frmMain
                     ColTitle = ColTitle & "   <td align=center>" & FormatDate(ENVOY.ToWindowTime(ENVOY.BySerialNumber(K).ReportDate)) & "</td>" & vbCrLf
                     ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Now, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Avg, "##0 W") & ")</td>" & vbCrLf
                     ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Max_Day, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Max, "##0 W") & ")</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td rowspan=""4"" align=right>" & Format(PANEL_GTT(I) / PANEL_GPN(I), "##0 W") & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td rowspan=""4"" align=right>" & Format(PANEL_GTT(I) / 1000.0, "##0.000 kW") & "</td>" & vbCrLf
+                    ColTitle = ColTitle & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / PANEL_GPN(I), "##0 W") & "</td>" & vbCrLf
+                    ColTitle = ColTitle & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / 1000.0, "##0.000 kW") & "</td>" & vbCrLf
                     ColTitle = ColTitle & " </tr>" & vbCrLf
                 Else
                     ColTitle = ColTitle & " <tr>" & vbCrLf

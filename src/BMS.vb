@@ -11,7 +11,6 @@ Public Class BMS
     Public Property PollingInterval As Integer = 10
 
     Private varThreadFlag As Boolean = False
-    Private varThreadUpdated As Boolean = False
 
     Private varThread As Threading.Thread
     Private varPort As IO.Ports.SerialPort
@@ -140,7 +139,7 @@ Public Class BMS
                 End SyncLock
 
                 Console.WriteLine(Now.ToLongTimeString() + "  Loading battery success ")
-                varThreadUpdated = True
+                Polling_Is_Updated = True
                 Return
             End If
         Catch ex As Exception
@@ -289,14 +288,7 @@ Public Class BMS
     ''' <summary>
     ''' Becomes true after a good poll; callers clear it to detect the next one.
     ''' </summary>
-    Public Property Polling_Is_Updated() As Boolean
-        Get
-            Return varThreadUpdated
-        End Get
-        Set(value As Boolean)
-            varThreadUpdated = value
-        End Set
-    End Property
+    Public Property Polling_Is_Updated As Boolean = False
 
     ''' <summary>
     ''' The thread ends within about a second, once a running request is answered or times out.

@@ -18,11 +18,11 @@ Public Module Battery
     End Function
 
     ''' <summary>
-    ''' Amperes: charging while the sun is up (6:00 to 18:00), discharging at night.
+    ''' Amperes: charging while the sun is up (6:00 to 18:00), discharging 6 to 8 A at night.
     ''' </summary>
     Private Function Current() As Double
         Dim sun As Double = Math.Sin((Now.TimeOfDay.TotalHours - 6) / 12 * Math.PI)
-        Return If(sun > 0, Math.Round(25 * sun, 2), -8.0)
+        Return Math.Round(If(sun > 0, 25 * sun, -6 - 2 * Math.Abs(Math.Sin(Now.TimeOfDay.TotalMinutes))), 2)
     End Function
 
     Public Function Reply(Request As String) As String

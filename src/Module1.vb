@@ -4,7 +4,7 @@ Module Module1
 
     Sub Main()
         Dim data As New json
-        ' Line breaks are removed because the reader skips only spaces.
+        ' Line breaks are removed before the text is handed to the reader.
         data.Text = File.ReadAllText("C:\installer.json").Replace(vbCr, "").Replace(vbLf, "")
         Dim path() As String = {"0", "devices", "0"}
         Dim device As json_value = data.Value(path, True)

@@ -75,11 +75,11 @@ Public Class json
         Private varOffset As Integer = 0
 
         ''' <summary>
-        ''' Only the space character is skipped; tabs and line breaks stop the skip.
+        ''' Spaces, tabs and line breaks are skipped.
         ''' </summary>
         Public Sub SkipSpace()
             Do While Not IsEnd()
-                If Not varText.Substring(varOffset, 1) = " " Then Exit Sub
+                If InStr(" " & vbTab & vbCrLf, varText.Substring(varOffset, 1)) = 0 Then Exit Sub
                 varOffset += 1
             Loop
         End Sub
@@ -129,15 +129,17 @@ Public Class json
         End Function
 
         ''' <summary>
-        ''' The first character is always taken. If it is a quote, reading ends after the next
-        ''' quote, which is kept, so "ab" returns with both quotes. Otherwise reading ends before a
-        ''' separator or line break.
+        ''' Returns "" at the end of the text; otherwise the first character is always taken. If it
+        ''' is a quote, reading ends after the next unescaped quote, which is kept, so "ab" returns
+        ''' with both quotes and a backslash escape is kept as it stands. Otherwise reading ends
+        ''' before a separator or white space.
         ''' </summary>
         Public Function GetWord() As String
             Dim res As String = ""
             Dim string_specal As String = ""
 
             SkipSpace()
+            If IsEnd() Then Return res
             string_specal = varText.Substring(varOffset, 1)
             res = string_specal
             varOffset += 1
@@ -145,12 +147,17 @@ Public Class json
             Do While Not IsEnd()
                 Dim curr_char As String = varText.Substring(varOffset, 1)
 
+                If (string_specal = """") And (curr_char = "\") And (varOffset + 1 < Length) Then
+                    res += varText.Substring(varOffset, 2)
+                    varOffset += 2
+                    Continue Do
+                End If
                 If (string_specal = """") And (curr_char = """") Then
                     res += """"
                     varOffset += 1
                     Exit Do
                 End If
-                If string_specal <> """" And InStr(",:{}[]" & vbCrLf, curr_char) > 0 Then Exit Do
+                If string_specal <> """" And InStr(",:{}[] " & vbTab & vbCrLf, curr_char) > 0 Then Exit Do
 
                 res += curr_char
                 varOffset += 1
@@ -199,9 +206,9 @@ Public Class json
                         If curr_text.StartsWith("""") Then
                             res.TYPE = json_type.text
                             If curr_text.Length > 2 Then
-                                ' Strips the surrounding quotes: a 4-character "ab" becomes ab,
-                                ' and an empty quoted pair becomes "".
-                                res.VALUE = curr_text.Substring(1, curr_text.Length - 2)
+                                ' Strips the surrounding quotes and decodes the escapes: a
+                                ' 4-character "ab" becomes ab, and an empty quoted pair becomes "".
+                                res.VALUE = System.Text.RegularExpressions.Regex.Unescape(curr_text.Substring(1, curr_text.Length - 2))
                             Else
                                 res.VALUE = ""
                             End If
@@ -211,9 +218,11 @@ Public Class json
                         ElseIf curr_text.ToUpper = "FALSE" Then
                             res.TYPE = json_type.bool
                             res.VALUE = False
+                        ElseIf curr_text.ToUpper = "NULL" Then
+                            res.TYPE = json_type.null
                         Else
                             res.TYPE = json_type.numeric
-                            res.VALUE = CDbl(curr_text)
+                            res.VALUE = Double.Parse(curr_text, Globalization.CultureInfo.InvariantCulture)
                         End If
                     Else
                         Return Nothing
@@ -238,7 +247,7 @@ Public Class json
                         If curr_text.StartsWith("""") Then
                             res.TYPE = json_type.text
                             If curr_text.Length > 2 Then
-                                res.VALUE = curr_text.Substring(1, curr_text.Length - 2)
+                                res.VALUE = System.Text.RegularExpressions.Regex.Unescape(curr_text.Substring(1, curr_text.Length - 2))
                             Else
                                 res.VALUE = ""
                             End If
@@ -248,9 +257,12 @@ Public Class json
                         ElseIf curr_text.ToUpper() = "FALSE" Then
                             res.TYPE = json_type.bool
                             res.VALUE = False
+                        ElseIf curr_text.ToUpper() = "NULL" Or curr_text = "" Then
+                            ' A null, or a value missing at the end of the text, keeps no VALUE.
+                            res.TYPE = json_type.null
                         Else
                             res.TYPE = json_type.numeric
-                            res.VALUE = CDbl(curr_text)
+                            res.VALUE = Double.Parse(curr_text, Globalization.CultureInfo.InvariantCulture)
                         End If
                 End Select
             End If
@@ -348,7 +360,7 @@ Public Class json
                 Case Else
                     ' A top-level scalar is wrapped as a one-element result.
                     ReDim varValue(0)
-                    varValue(0) = __parser_value()
+                    varValue(0) = __parser_value(True)
             End Select
         End Set
     End Property
@@ -363,7 +375,8 @@ Public Class json
     End Function
 
     ''' <summary>
-    ''' Every segment but the last descends one level; the last selects the node itself. Matching
+    ''' Every segment but the last descends one level, and a segment that matches nothing gives
+    ''' Nothing; the last selects the node itself. Matching
     ''' compares upper-cased text when IgnoreCase is set. For {"0","devices","0"} on a top-level
     ''' array, this picks the first element, then its devices member, then that list's first entry.
     ''' </summary>
@@ -373,19 +386,21 @@ Public Class json
             For index As Integer = 0 To path.Length - 2
                 If src Is Nothing = False Then
                     Dim key As String = If(IgnoreCase, path(index).ToUpper(), path(index))
+                    Dim next_src() As json_value = Nothing
                     For sub_index As Integer = 0 To src.Length - 1
                         Dim sub_key As String = If(IgnoreCase, src(sub_index).ID.ToUpper, src(sub_index).ID)
                         If key = sub_key Then
                             If src(sub_index).TYPE = json_type.array Then
-                                src = src(sub_index).VALUES
+                                next_src = src(sub_index).VALUES
                             Else
                                 ' A scalar match is wrapped so the final lookup can still find it
                                 ' by the same ID.
-                                src = New json_value() {src(sub_index)}
+                                next_src = New json_value() {src(sub_index)}
                             End If
                             Exit For
                         End If
                     Next
+                    src = next_src
                 Else
                     Return Nothing
                 End If

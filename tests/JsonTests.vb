@@ -22,6 +22,28 @@ Public Class JsonTests
         Assert.Equal("", data.Value({"Groups"}, True).ToText)
         Assert.Null(data.Value({"title"}))
         Assert.Null(data.Value({"Groups", "5", "Name"}, True))
+        Assert.Null(data.Value({"Missing", "Title"}, True))
+
+        ' Pretty-printed text with tabs and line breaks, escapes, nulls, and numbers read under a
+        ' culture that writes a decimal comma.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            data.Text = "{" & vbLf & vbTab & """Say"": ""a \""b\"", c:\\d"", ""Ratio"": 0.5," & vbCrLf & vbTab & """None"": null," & vbLf &
+                        vbTab & """List"": [ 1.5," & vbTab & "null ]" & vbLf & "}"
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(4, data.Count())
+        Assert.Equal("a ""b"", c:\d", data.Value({"Say"}).ToText)
+        Assert.Equal(0.5, data.Value({"Ratio"}).ToDouble)
+        Assert.Equal(json_type.null, data.Value({"None"}).TYPE)
+        Assert.Equal(1.5, data.Value({"List", "0"}).VALUE)
+        Assert.Equal(json_type.null, data.Value({"List", "1"}).TYPE)
+
+        ' Text cut off where a value is due keeps what came before it.
+        data.Text = "{ ""A"": 1, ""B"":"
+        Assert.Equal(1, data.Value({"A"}).ToInteger)
 
         data.Text = "[ 1, 2 ]"
         Assert.Equal(2, data.Count())

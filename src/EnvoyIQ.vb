@@ -65,9 +65,9 @@ Public Class EnvoyIQ
             If Not value.ToLower.StartsWith("http") Then
                 value = "http://" + value
             End If
-            ' Only a trailing backslash is removed; a trailing forward slash stays and would
-            ' produce a double slash before the request paths.
-            If value.EndsWith("\") Then
+            ' A trailing backslash or forward slash is removed, so the port and the request paths
+            ' follow the host.
+            If value.EndsWith("\") Or value.EndsWith("/") Then
                 value = value.Substring(0, value.Length - 1)
             End If
             ' The whole address is lowercased, so the stored value is always lowercase.
@@ -105,6 +105,7 @@ Public Class EnvoyIQ
             End Try
             Exit For
         Next
+        oWebClient.Dispose()
 
         ' A failed download leaves Http empty, and 32 characters or fewer is treated as a failed
         ' reading. In that case no file is written and the previous readings and files are kept.
@@ -221,6 +222,7 @@ Public Class EnvoyIQ
             End Try
             Exit For
         Next
+        oWebClient.Dispose()
 
         If Http.Length > 32 Then        ' Must be valid
             Console.WriteLine(Now.ToLongTimeString() + "  Loading inverter success ")
@@ -269,6 +271,7 @@ Public Class EnvoyIQ
             End Try
             Exit For
         Next
+        oWebClient.Dispose()
 
         If Http.Length > 32 Then        ' Must be valid
             Console.WriteLine(Now.ToLongTimeString() + "  Loading inventory success ")

@@ -1,7 +1,7 @@
 Public Class EnvoyTests
-    Private Shared Function Poll(SerialNumber As String, Port As Integer) As EnvoyIQ
+    Private Shared Function Poll(SerialNumber As String, Port As Integer, Optional Address As String = "127.0.0.1") As EnvoyIQ
         Dim envoy As New EnvoyIQ
-        envoy.BaseURI = "127.0.0.1"
+        envoy.BaseURI = Address
         envoy.BasePORT = Port
         envoy.SerialNumber = SerialNumber
         envoy.Polling_Start()
@@ -40,7 +40,8 @@ Public Class EnvoyTests
     Public Sub WrongPasswordLeavesInvertersButLoadsMeters()
         WorkFolder()
         Using gateway As New TestGateway(18085, "345678", TestGateway.Answers({122011000001L}, Function(i) 250))
-            Dim envoy As EnvoyIQ = Poll("122099999999", 18085)
+            ' An address typed with a trailing slash reaches the same gateway.
+            Dim envoy As EnvoyIQ = Poll("122099999999", 18085, "http://127.0.0.1/")
             Assert.True(WaitFor(Function() gateway.Served("/inventory.json")))
             envoy.Polling_Stop()
 

@@ -178,6 +178,7 @@ Public Class frmMain
         Me.Cursor = Cursors.WaitCursor
         '
         If FTPThread IsNot Nothing Then FTPThread.Abort()
+        FTPThread_Processing = False
         '
         ENVOY.Polling_Stop()
         BATTERY.Polling_Stop()
@@ -393,7 +394,7 @@ Public Class frmMain
     ''' the next attempt.
     ''' </summary>
     Private Sub __ftp_thread()
-        FTPThread_Processing = False
+        FTPThread_Processing = True
 
         For I As Integer = 1 To 3
             '
@@ -408,7 +409,7 @@ Public Class frmMain
                 '
                 ' Copy the contents of the file to be uploaded to the with the stream 
                 '
-                Using fs As Stream = File.OpenRead(ftp_file.Replace("/", ""))
+                Using fs As Stream = File.OpenRead("index.html")
                     Using ftps As Stream = RQ.GetRequestStream()
                         Dim BFSize As Integer
                         Do
@@ -463,60 +464,66 @@ Public Class frmMain
         '
         UnderProcess = True
         '
-        If ENVOY.Polling_Is_Updated Or BATTERY.Polling_Is_Updated Then
-            ' 
-            ' Read html template file
-            ' 
-            Dim TMPLT As String = File.ReadAllText("template.html")
-            '
-            ' Translate HTML info
-            '
-            TMPLT = toHTML_Envoy(TMPLT)
-            TMPLT = toHTML_Battery(TMPLT)
-            '
-            ' draw panel diagram
-            '
-            Panel_Drawing()
-            '
-            ' store the html and png files on local environment 
-            ' and then upload it when it is possible on FTP server
-            '
-            Try
-                ' The local copy is written only when the web folder exists, and a write error is
-                ' ignored so the upload still goes ahead. With Filename "/index.html" the target
-                ' is LocalWebFolder\index.html.
-                If Directory.Exists(LocalWebFolder) Then
-                    File.WriteAllText(LocalWebFolder & ftp_file.Replace("/", "\"), TMPLT)
-                    '
-                End If
-            Catch ex As Exception
-                ' prevent when IIS not running
-            End Try
-            '
-            ' Floating web content upload on ftp server
-            '
-            If Not FTPThread_Processing Then
-                FTPThread_Processing = True ' prevent mutiple Thread launch
+        Try
+            If ENVOY.Polling_Is_Updated Or BATTERY.Polling_Is_Updated Then
+                ' 
+                ' Read html template file
+                ' 
+                Dim TMPLT As String = File.ReadAllText("template.html")
+                '
+                ' Translate HTML info
+                '
+                TMPLT = toHTML_Envoy(TMPLT)
+                TMPLT = toHTML_Battery(TMPLT)
+                '
+                ' draw panel diagram
+                '
+                Panel_Drawing()
+                '
+                ' store the html and png files on local environment 
+                ' and then upload it when it is possible on FTP server
                 '
                 Try
-                    ' The file is written before the thread starts, so the upload reads a complete
-                    ' page.
-                    Call File.WriteAllText("index.html", TMPLT)
-                    '
-                    FTPThread = New Thread(AddressOf Me.__ftp_thread)
-                    FTPThread.Start()
+                    ' The local copy is written only when the web folder exists, and a write error is
+                    ' ignored so the upload still goes ahead. With Filename "/index.html" or
+                    ' "index.html" the target is LocalWebFolder\index.html.
+                    If Directory.Exists(LocalWebFolder) Then
+                        File.WriteAllText(LocalWebFolder & "\" & ftp_file.Replace("/", "\").TrimStart("\"c), TMPLT)
+                        '
+                    End If
                 Catch ex As Exception
-                    ' prevent when FTP information not correct
+                    ' prevent when IIS not running
                 End Try
+                '
+                ' Floating web content upload on ftp server
+                '
+                If Not FTPThread_Processing Then
+                    FTPThread_Processing = True ' prevent mutiple Thread launch
+                    '
+                    Try
+                        ' The file is written before the thread starts, so the upload reads a complete
+                        ' page.
+                        Call File.WriteAllText("index.html", TMPLT)
+                        '
+                        FTPThread = New Thread(AddressOf Me.__ftp_thread)
+                        FTPThread.Start()
+                    Catch ex As Exception
+                        ' prevent when FTP information not correct
+                        FTPThread_Processing = False
+                    End Try
+                End If
+                '
+                ' Display on web browser
+                '
+                wb.DocumentText = TMPLT.Replace("content=""5""", "content=""3600""")
+                '
+                ENVOY.Polling_Is_Updated = False
+                BATTERY.Polling_Is_Updated = False
             End If
-            '
-            ' Display on web browser
-            '
-            wb.DocumentText = TMPLT.Replace("content=""5""", "content=""3600""")
-            '
-            ENVOY.Polling_Is_Updated = False
-            BATTERY.Polling_Is_Updated = False
-        End If
+        Catch ex As Exception
+            ' A missing template or a failed drawing is tried again on the next tick.
+            Console.WriteLine(Now.ToLongTimeString & "  Updating page Failed ")
+        End Try
         '
         UnderProcess = False
     End Sub
@@ -633,14 +640,25 @@ Public Class frmMain
                 Dim sOutput As SizeF = gr.MeasureString(POWER$, Me.Font)
                 Dim cRedBrush As New SolidBrush(Color.Red)
                 gr.DrawString(POWER$, Me.Font, cRedBrush, PANEL_CX(jj + I) - sOutput.Width / 2, PANEL_CY(jj + I) - sOutput.Height / 2)
+                cRedBrush.Dispose()
             Next
             ' jj is the offset of the next group in the flat panel arrays, matching DX in
             ' Form1_Load.
             jj = jj + Grp_Panel
         Next
 
-        pbm.Save("panels.png")
+        gr.Dispose()
+        H_PENRED.Dispose()
+        P_PENRED.Dispose()
+
+        Try
+            pbm.Save("panels.png")
+        Catch ex As Exception
+            ' the upload thread is reading the previous image; the next drawing saves it again
+        End Try
+        Dim old_image As Image = pb.Image
         pb.Image = pbm
+        If old_image IsNot Nothing Then old_image.Dispose()
 
     End Sub
 

@@ -46,6 +46,7 @@ Public Class WindowTests
     Public Sub PageIsWrittenAndUploaded()
         Dim ftp As String = Path.Combine(WorkFolder("envoy.json", "template.html"), "ftp")
         Directory.CreateDirectory(Path.Combine(ftp, "site"))
+        File.WriteAllText("envoy.json", File.ReadAllText("envoy.json").Replace("""index.html""", """home.html"""))
         ' Roof, south: 200 to 250 W, 1350 W in all; Garage: 100 to 120 W, 330 W in all.
         Using gateway As New TestGateway(8085, "345678", TestGateway.Answers(SampleSerials, Function(i) If(i < 6, 200 + 10 * i, 40 + 10 * i)))
             Using form As New frmMain
@@ -69,13 +70,14 @@ Public Class WindowTests
                 Assert.DoesNotContain("<!", page)
                 Assert.True(File.Exists("panels.png"))
 
-                ' Started again with an FTP server listening, the page and the diagram are uploaded.
+                ' Started again with an FTP server listening, the page and the diagram are uploaded,
+                ' the page under the configured name.
                 start.Checked = False
                 Using server = Diagnostics.Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 2121 -w -u monitor -P monitor -d """ & ftp & """")
                     Try
                         Threading.Thread.Sleep(1000)
                         start.Checked = True
-                        Dim uploaded As String = Path.Combine(ftp, "site", "index.html")
+                        Dim uploaded As String = Path.Combine(ftp, "site", "home.html")
                         Assert.True(WaitFor(Function() File.Exists(Path.Combine(ftp, "site", "panels.png")) AndAlso File.Exists(uploaded) AndAlso
                                             File.ReadAllText(uploaded).Contains("0.330 kW")))
                         start.Checked = False
@@ -85,5 +87,45 @@ Public Class WindowTests
                 End Using
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TickUploadsOnceAtATimeAndRecoversFromAFailure()
+        WorkFolder("envoy.json")
+        ' An FTP server that closes each connection at once: the upload fails three times, a second
+        ' apart.
+        Dim closing As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closing.Start()
+        Dim connections As Integer = 0
+        Threading.Tasks.Task.Run(
+            Sub()
+                Try
+                    Do
+                        closing.AcceptTcpClient().Close()
+                        Threading.Interlocked.Increment(connections)
+                    Loop
+                Catch ex As Exception
+                    ' stopped
+                End Try
+            End Sub)
+        File.WriteAllText("envoy.json", File.ReadAllText("envoy.json").Replace("127.0.0.1:2121", "127.0.0.1:" & CType(closing.LocalEndpoint, Net.IPEndPoint).Port))
+        Try
+            Using form As New frmMain
+                form.Show()
+                Dim envoy = CType(GetType(frmMain).GetField("ENVOY", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), EnvoyIQ)
+                envoy.Polling_Is_Updated = True
+                ' Without the template the ticks fail; once it is there, the next tick writes the page.
+                WaitFor(Function() False, 2)
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "template.html"), "template.html")
+                Assert.True(WaitFor(Function() File.Exists("index.html") AndAlso connections > 0))
+
+                ' New data during that upload starts no second one.
+                envoy.Polling_Is_Updated = True
+                Assert.True(WaitFor(Function() Not envoy.Polling_Is_Updated))
+                Assert.False(WaitFor(Function() connections > 3, 6))
+            End Using
+        Finally
+            closing.Stop()
+        End Try
     End Sub
 End Class

@@ -46,7 +46,7 @@ Public Class frmMain
     Dim FTPThread As System.Threading.Thread
     Dim FTPThread_Processing As Boolean = False
     '
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
         '
         ' Read Configuration file
         '
@@ -89,13 +89,13 @@ Public Class frmMain
             '
             ' Solar Panels Group List
             '
-            Dim SOLAR_GROUP_KEY As Integer = CONFIG.Value({"Solar"}, True).VALUES.Length
+            Dim SOLAR_GROUP_CNT As Integer = CONFIG.Value({"Solar"}, True).VALUES.Length
 
-            ReDim PANEL_GPN(0 To SOLAR_GROUP_KEY - 1)
-            ReDim PANEL_GTT(0 To SOLAR_GROUP_KEY - 1)
-            ReDim PANEL_GTX(0 To SOLAR_GROUP_KEY - 1)
+            ReDim PANEL_GPN(0 To SOLAR_GROUP_CNT - 1)
+            ReDim PANEL_GTT(0 To SOLAR_GROUP_CNT - 1)
+            ReDim PANEL_GTX(0 To SOLAR_GROUP_CNT - 1)
             '
-            For I As Integer = 0 To SOLAR_GROUP_KEY - 1
+            For I As Integer = 0 To SOLAR_GROUP_CNT - 1
                 '
                 PANEL_GTX(I) = CONFIG.Value({"Solar", I.ToString, "Title"}, True).ToText
                 PANEL_GPN(I) = CONFIG.Value({"Solar", I.ToString, "Panels"}, True).VALUES.Length
@@ -290,7 +290,7 @@ Public Class frmMain
         '
         '
         Dim IsFirst As Boolean = True
-        Dim ColTitle As String = ""
+        Dim TableRows As String = ""
         Dim PK As Integer = 0
         For I As Integer = 0 To PANEL_GPN.Length - 1
             PANEL_GTT(I) = 0
@@ -303,30 +303,30 @@ Public Class frmMain
                 PK += 1
                 '
                 If J = 0 Then
-                    ColTitle = ColTitle & "<tr> <th colspan=""7"" bgcolor=""#FFFFFF""> </th></tr>" & vbCrLf
-                    ColTitle = ColTitle & " <tr>" & vbCrLf
+                    TableRows = TableRows & "<tr> <th colspan=""7"" bgcolor=""#FFFFFF""> </th></tr>" & vbCrLf
+                    TableRows = TableRows & " <tr>" & vbCrLf
                     ' The group title cell spans every row of its group, so it is written only on
                     ' the group's first row.
-                    ColTitle = ColTitle & "   <th rowspan=""" & PANEL_GPN(I).ToString & """> " & PANEL_GTX(I) & "</th>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=center>" & ENVOY.BySerialNumber(K).ID.ToString & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=center>" & FormatDate(ENVOY.ToWindowTime(ENVOY.BySerialNumber(K).ReportDate)) & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Now, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Avg, "##0 W") & ")</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Max_Day, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Max, "##0 W") & ")</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / PANEL_GPN(I), "##0 W") & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / 1000.0, "##0.000 kW") & "</td>" & vbCrLf
-                    ColTitle = ColTitle & " </tr>" & vbCrLf
+                    TableRows = TableRows & "   <th rowspan=""" & PANEL_GPN(I).ToString & """> " & PANEL_GTX(I) & "</th>" & vbCrLf
+                    TableRows = TableRows & "   <td align=center>" & ENVOY.BySerialNumber(K).ID.ToString & "</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=center>" & FormatDate(ENVOY.ToWindowTime(ENVOY.BySerialNumber(K).ReportDate)) & "</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Now, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Avg, "##0 W") & ")</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Max_Day, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Max, "##0 W") & ")</td>" & vbCrLf
+                    TableRows = TableRows & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / PANEL_GPN(I), "##0 W") & "</td>" & vbCrLf
+                    TableRows = TableRows & "   <td rowspan=""" & PANEL_GPN(I).ToString & """ align=right>" & Format(PANEL_GTT(I) / 1000.0, "##0.000 kW") & "</td>" & vbCrLf
+                    TableRows = TableRows & " </tr>" & vbCrLf
                 Else
-                    ColTitle = ColTitle & " <tr>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=center>" & ENVOY.BySerialNumber(K).ID.ToString & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=center>" & FormatDate(ENVOY.ToWindowTime(ENVOY.BySerialNumber(K).ReportDate)) & "</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Now, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Avg, "##0 W") & ")</td>" & vbCrLf
-                    ColTitle = ColTitle & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Max_Day, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Max, "##0 W") & ")</td>" & vbCrLf
-                    ColTitle = ColTitle & " </tr>" & vbCrLf
+                    TableRows = TableRows & " <tr>" & vbCrLf
+                    TableRows = TableRows & "   <td align=center>" & ENVOY.BySerialNumber(K).ID.ToString & "</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=center>" & FormatDate(ENVOY.ToWindowTime(ENVOY.BySerialNumber(K).ReportDate)) & "</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Now, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Avg, "##0 W") & ")</td>" & vbCrLf
+                    TableRows = TableRows & "   <td align=right>" & Format(ENVOY.BySerialNumber(K).W_Max_Day, "##0 W") & " (" & Format(ENVOY.BySerialNumber(K).W_Max, "##0 W") & ")</td>" & vbCrLf
+                    TableRows = TableRows & " </tr>" & vbCrLf
                 End If
             Next
         Next
         '
-        template = template.Replace("<!MI_ALL>", ColTitle)
+        template = template.Replace("<!MI_ALL>", TableRows)
         '
         Return template
     End Function
@@ -528,7 +528,7 @@ Public Class frmMain
         UnderProcess = False
     End Sub
 
-    Private Sub Form1_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub frmMain_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         '
         ' Wait to finalize all thread job
         '
@@ -551,7 +551,7 @@ Public Class frmMain
         Dim H_CLR = CONFIG.Value({"Graphic", "Home", "Color"}, True).VALUES
         ' Color values are read as alpha, red, green, blue.
         Dim H_COLOR As Color = Color.FromArgb(H_CLR(0).ToInteger, H_CLR(1).ToInteger, H_CLR(2).ToInteger, H_CLR(3).ToInteger)
-        Dim H_PENRED As Pen = New Pen(H_COLOR, H_Thickness)
+        Dim H_PEN As Pen = New Pen(H_COLOR, H_Thickness)
 
         ' draw home
 
@@ -577,7 +577,7 @@ Public Class frmMain
             Next
             ' DrawLines leaves the shape open, so an outline closes only when its last point
             ' repeats the first.
-            gr.DrawLines(H_PENRED, HP)
+            gr.DrawLines(H_PEN, HP)
         Next
 
         ' get panel json data
@@ -588,7 +588,7 @@ Public Class frmMain
         Dim P_Thickness = CONFIG.Value({"Graphic", "Panel", "Thickness"}, True).ToInteger
         Dim P_CLR = CONFIG.Value({"Graphic", "Panel", "Color"}, True).VALUES
         Dim P_COLOR As Color = Color.FromArgb(P_CLR(0).ToInteger, P_CLR(1).ToInteger, P_CLR(2).ToInteger, P_CLR(3).ToInteger)
-        Dim P_PENRED As Pen = New Pen(P_COLOR, P_Thickness)
+        Dim P_PEN As Pen = New Pen(P_COLOR, P_Thickness)
 
         Dim PX() As Integer = {0, 0, P_Size_X, P_Size_X, 0}
         Dim PY() As Integer = {0, P_Size_Y, P_Size_Y, 0, 0}
@@ -635,7 +635,7 @@ Public Class frmMain
                     tmpP(II).Y = (H_MY - PY(II) + deltaY) * I_Y
                 Next
 
-                gr.DrawLines(P_PENRED, tmpP)
+                gr.DrawLines(P_PEN, tmpP)
                 Dim POWER$ = Format(ENVOY.BySerialNumber(PANEL_SN(jj + I)).W_Now, "##0")
                 Dim sOutput As SizeF = gr.MeasureString(POWER$, Me.Font)
                 Dim cRedBrush As New SolidBrush(Color.Red)
@@ -643,13 +643,13 @@ Public Class frmMain
                 cRedBrush.Dispose()
             Next
             ' jj is the offset of the next group in the flat panel arrays, matching DX in
-            ' Form1_Load.
+            ' frmMain_Load.
             jj = jj + Grp_Panel
         Next
 
         gr.Dispose()
-        H_PENRED.Dispose()
-        P_PENRED.Dispose()
+        H_PEN.Dispose()
+        P_PEN.Dispose()
 
         Try
             pbm.Save("panels.png")

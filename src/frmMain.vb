@@ -220,8 +220,8 @@ Public Class frmMain
         template = template.Replace("<!METER_INV_RD>", FormatDate(ENVOY.ToWindowTime(ENVOY.METER_Inverters.ReportDate)))
         template = template.Replace("<!METER_INV_NUMBER>", ENVOY.METER_Inverters.N_Count.ToString)
         '
-        template = template.Replace("<!METER_INV_PWR_NOW>", Format(ENVOY.METER_Inverters.W_Now / 1000.0, "#0.000 kW").ToString)
-        template = template.Replace("<!METER_INV_ENG_LIFE>", Format(ENVOY.METER_Inverters.Wh_LifeTime / 1000000.0, "#,##0.000 MWh").ToString)
+        template = template.Replace("<!METER_INV_PWR_NOW>", Format(ENVOY.METER_Inverters.W_Now / 1000.0, "#0.000 kW"))
+        template = template.Replace("<!METER_INV_ENG_LIFE>", Format(ENVOY.METER_Inverters.Wh_LifeTime / 1000000.0, "#,##0.000 MWh"))
         '
         ' Meter Production section
         '
@@ -289,7 +289,6 @@ Public Class frmMain
         template = template.Replace("<!MI_TITLE>", "Micro-inverter List")
         '
         '
-        Dim IsFirst As Boolean = True
         Dim TableRows As String = ""
         Dim PK As Integer = 0
         For I As Integer = 0 To PANEL_GPN.Length - 1
@@ -582,7 +581,6 @@ Public Class frmMain
 
         ' get panel json data
         '
-        Dim Pinfo = CONFIG.Value({"Graphic", "Panel"}, True).VALUES
         Dim P_Size_X = CONFIG.Value({"Graphic", "Panel", "Width"}, True).ToInteger
         Dim P_Size_Y = CONFIG.Value({"Graphic", "Panel", "Height"}, True).ToInteger
         Dim P_Thickness = CONFIG.Value({"Graphic", "Panel", "Thickness"}, True).ToInteger
@@ -599,7 +597,6 @@ Public Class frmMain
         Dim jj As Integer = 0
         For K As Integer = 0 To SOLAR_GROUP_CNT - 1
 
-            Dim Grp_Name As String = CONFIG.Value({"Solar", K.ToString, "Title"}, True).ToText
             Dim Grp_Panel As Integer = CONFIG.Value({"Solar", K.ToString, "Panels"}, True).VALUES.Length
 
             For I As Integer = 0 To Grp_Panel - 1

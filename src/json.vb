@@ -136,28 +136,28 @@ Public Class json
         ''' </summary>
         Public Function GetWord() As String
             Dim res As String = ""
-            Dim string_specal As String = ""
+            Dim first_char As String = ""
 
             SkipSpace()
             If IsEnd() Then Return res
-            string_specal = varText.Substring(varOffset, 1)
-            res = string_specal
+            first_char = varText.Substring(varOffset, 1)
+            res = first_char
             varOffset += 1
 
             Do While Not IsEnd()
                 Dim curr_char As String = varText.Substring(varOffset, 1)
 
-                If (string_specal = """") And (curr_char = "\") And (varOffset + 1 < Length) Then
+                If (first_char = """") And (curr_char = "\") And (varOffset + 1 < Length) Then
                     res += varText.Substring(varOffset, 2)
                     varOffset += 2
                     Continue Do
                 End If
-                If (string_specal = """") And (curr_char = """") Then
+                If (first_char = """") And (curr_char = """") Then
                     res += """"
                     varOffset += 1
                     Exit Do
                 End If
-                If string_specal <> """" And InStr(",:{}[] " & vbTab & vbCrLf, curr_char) > 0 Then Exit Do
+                If first_char <> """" And InStr(",:{}[] " & vbTab & vbCrLf, curr_char) > 0 Then Exit Do
 
                 res += curr_char
                 varOffset += 1
